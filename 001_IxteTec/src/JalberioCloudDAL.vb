@@ -85,7 +85,7 @@ Public Class JalberioCloudDAL
             End If
             ' A DataTable serializes as a JSON array of row objects. Indented adds whitespace,
             ' which enlarges both the body and the logged text.
-            Dim jString = JsonConvert.SerializeObject(dt, Formatting.Indented)
+            Dim jString = JsonConvert.SerializeObject(dt, Newtonsoft.Json.Formatting.Indented)
             Dim Postvalue = New StringContent(jString, Encoding.UTF8, "application/json")
             Using client As New HttpClient()
                 Using Response = client.PostAsync(ub.Uri, Postvalue)

@@ -89,7 +89,7 @@ Public Class MWFMDataDAL
             End With
             ' The whole table is serialized as an indented JSON array of row objects and sent as
             ' the body.
-            Dim jString = JsonConvert.SerializeObject(dt, Formatting.Indented)
+            Dim jString = JsonConvert.SerializeObject(dt, Newtonsoft.Json.Formatting.Indented)
             Postvalue = New StringContent(jString, Encoding.UTF8, "application/json")
 
             Using client As New HttpClient()
@@ -179,7 +179,7 @@ Public Class MWFMDataDAL
                 .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
             End With
 
-            Dim jString = JsonConvert.SerializeObject(dt, Formatting.Indented)
+            Dim jString = JsonConvert.SerializeObject(dt, Newtonsoft.Json.Formatting.Indented)
             Postvalue = New StringContent(jString, Encoding.UTF8, "application/json")
 
             Using client As New HttpClient()
