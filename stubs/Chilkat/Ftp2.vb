@@ -1,0 +1,123 @@
+' Stand-in for the Chilkat FTP component (Chilkat.Ftp2), which no package registry serves.
+' It holds only the members that frmServerInstaller calls and hands the FTP work on to FluentFTP.
+Imports FluentFTP
+
+Public Class PercentDoneEventArgs
+    Inherits EventArgs
+    Public Property PercentDone As Integer
+End Class
+
+Public Class ProgressInfoEventArgs
+    Inherits EventArgs
+End Class
+
+Public Class Ftp2
+    Private client As FtpClient
+    Private lastFileIndex As Integer
+    Private lastBytes As Long
+
+    Public Property EnableEvents As Boolean
+    Public Property HeartbeatMs As Integer = 250
+    Public Property Hostname As String = ""
+    Public Property Username As String = ""
+    Public Property Password As String = ""
+    Public Property Passive As Boolean
+    Public Property ConnectFailReason As Integer
+    Public Property LastErrorText As String = ""
+    ' Bytes received since the previous OnProgressInfo event.
+    Public Property AsyncBytesReceived As Long
+
+    Public Event OnPercentDone(sender As Object, args As PercentDoneEventArgs)
+    Public Event OnProgressInfo(sender As Object, args As ProgressInfoEventArgs)
+
+    ' The stand-in holds no unlock code and accepts none.
+    Public Function UnlockComponent(unlockCode As String) As Boolean
+        Return False
+    End Function
+
+    Public Function Connect() As Boolean
+        Disconnect()
+        If Hostname = "" Then
+            ConnectFailReason = 1
+            Return False
+        End If
+        Try
+            client = New FtpClient(Hostname, Username, Password)
+            client.Config.DataConnectionType = If(Passive, FtpDataConnectionType.AutoPassive, FtpDataConnectionType.AutoActive)
+            client.Connect()
+            ConnectFailReason = 0
+            Return True
+        Catch ex As Exception
+            LastErrorText = ex.Message
+            If TypeOf ex Is Exceptions.FtpAuthenticationException Then
+                ConnectFailReason = 301
+            ElseIf TypeOf ex Is Net.Sockets.SocketException AndAlso CType(ex, Net.Sockets.SocketException).SocketErrorCode = Net.Sockets.SocketError.HostNotFound Then
+                ConnectFailReason = 2
+            Else
+                ConnectFailReason = 7
+            End If
+            Return False
+        End Try
+    End Function
+
+    Public Function ChangeRemoteDir(remoteDir As String) As Boolean
+        Try
+            client.SetWorkingDirectory(remoteDir)
+            Return True
+        Catch ex As Exception
+            LastErrorText = ex.Message
+            Return False
+        End Try
+    End Function
+
+    Public Function GetCurrentRemoteDir() As String
+        Return client.GetWorkingDirectory()
+    End Function
+
+    Public Function GetFile(remoteFilename As String, localFilename As String) As Boolean
+        Try
+            Dim status = client.DownloadFile(localFilename, remoteFilename, FtpLocalExists.Overwrite, FtpVerify.None, AddressOf Progress)
+            LastErrorText = "GetFile " & remoteFilename & ": " & status.ToString()
+            Return status = FtpStatus.Success
+        Catch ex As Exception
+            LastErrorText = ex.Message
+            Return False
+        End Try
+    End Function
+
+    ' Downloads the current remote directory, with everything under it, into localRoot.
+    Public Function DownloadTree(localRoot As String) As Boolean
+        Try
+            Dim failed = client.DownloadDirectory(localRoot, client.GetWorkingDirectory(), FtpFolderSyncMode.Update, FtpLocalExists.Overwrite, FtpVerify.None, Nothing, AddressOf Progress).Where(Function(r) r.IsFailed).ToList()
+            If failed.Count = 0 Then Return True
+            LastErrorText = String.Join(Environment.NewLine, failed.Select(Function(r) r.RemotePath & ": " & If(r.Exception?.Message, "failed")))
+            Return False
+        Catch ex As Exception
+            LastErrorText = ex.Message
+            Return False
+        End Try
+    End Function
+
+    ' No session log is kept, so there is nothing to clear.
+    Public Sub ClearSessionLog()
+    End Sub
+
+    Public Function Disconnect() As Boolean
+        If client IsNot Nothing Then
+            client.Dispose()
+            client = Nothing
+        End If
+        Return True
+    End Function
+
+    Private Sub Progress(p As FtpProgress)
+        If Not EnableEvents Then Return
+        If p.FileIndex <> lastFileIndex Then lastBytes = 0
+        lastFileIndex = p.FileIndex
+        AsyncBytesReceived = p.TransferredBytes - lastBytes
+        lastBytes = p.TransferredBytes
+        Dim percent = (p.FileIndex * 100 + Math.Max(p.Progress, 0)) / Math.Max(p.FileCount, 1)
+        RaiseEvent OnPercentDone(Me, New PercentDoneEventArgs With {.PercentDone = CInt(Math.Min(Math.Max(percent, 0), 100))})
+        RaiseEvent OnProgressInfo(Me, New ProgressInfoEventArgs)
+    End Sub
+End Class
