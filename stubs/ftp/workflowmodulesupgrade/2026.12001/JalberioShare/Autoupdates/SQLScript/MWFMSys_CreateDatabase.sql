@@ -1,0 +1,4 @@
+CREATE TABLE tbl_TableInfo (db_Server NVARCHAR(128), db_MIP NVARCHAR(128), db_AM NVARCHAR(128), db_Type INT, dbVersion NVARCHAR(20), feVersion NVARCHAR(20), updType NVARCHAR(20), RelinkSQLID INT, tcVersion NVARCHAR(20))
+GO
+CREATE TABLE tbl_Settings (sKey NVARCHAR(50), sValue NVARCHAR(255))
+GO
