@@ -403,7 +403,7 @@ Public Class frmServerInstaller
 
         companydt = mcmsapi.GetNewActivationCode(CompanyID, NPSNumber, "")
 
-        If companydt.Rows.Count = 0 Then
+        If companydt Is Nothing OrElse companydt.Rows.Count = 0 Then
             cls.ScriptLog("Unable to acquire activation code for CompanyID - " & CompanyID & " and NPSNumber - " & NPSNumber)
         End If
 
@@ -457,6 +457,7 @@ Public Class frmServerInstaller
             ExecuteSQLScripts(DatabaseName, "Upgrade")
             cls.RunQuery("UPDATE tbl_DataDictionary SET sVersion='" & sVersion.Substring(0, 4).Replace("'", "''") & "', sBuild='" & sVersion.Substring(5, 5).Replace("'", "''") & "'", ConnString(DatabaseName))
             cls.UpdateSegments(ConnString(DatabaseName))
+            UpdateSageOrgIDandName(cbMIP.Text)
         End If
     End Sub
     Sub UpdateINIFile(serverName As String)
