@@ -3,7 +3,6 @@
 # stand-ins and runs every test under Mono and Xvfb. Exits non-zero on a failure. Run as root.
 set -euo pipefail
 cd "$(dirname "$0")"
-root=$PWD
 missing=""
 for package in mono-complete ca-certificates-mono xvfb xauth python3-pyftpdlib openssl; do
   dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
@@ -14,12 +13,11 @@ if [ -n "$missing" ]; then
 fi
 dotnet build BackEnd.slnx -nologo -v q
 bash stubs/start
-runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
-# The programs write their logs and the form's C:\ folders into the current folder.
-work=$(mktemp -d)
-cd "$work"
+runner=$(dotnet nuget locals global-packages -l | sed "s/^global-packages: //")/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
+# Extra arguments go to the xunit console runner (for example -method NAME).
+output=$(mktemp)
 status=0
-MONO_IOMAP=all timeout 1800 xvfb-run -a mono "$runner" "$root/tests/bin/Debug/net48/BackEnd.Tests.dll" | tee output.txt || status=$?
-sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\).*/\1 \2 \3/p' output.txt |
+MONO_IOMAP=all timeout 1800 xvfb-run -a mono "$runner" tests/bin/Debug/net48/BackEnd.Tests.dll "$@" | tee "$output" || status=$?
+sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\).*/\1 \2 \3/p' "$output" |
   awk '{ print $1 - $2 - $3 " passed, " $2 + $3 " failed" }'
 exit $status
