@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Windows.Forms
 Imports srvsetup
 Imports Xunit
 
@@ -120,6 +121,25 @@ Public Class ServerInstallerTests
         End Using
         Assert.Equal({"2026.12001", 0}, Stubs.Query("SELECT dbVersion, RelinkSQLID FROM tbl_TableInfo", "MWFMSys").Rows(0).ItemArray)
         Assert.Equal("2026", Value("SELECT sVersion FROM tbl_DataDictionary", "MWFMData"))
+    End Sub
+
+    <Fact>
+    Public Sub CompletedStartsTheDownloadedClientInstaller()
+        If Directory.Exists(Stubs.Share) Then Directory.Delete(Stubs.Share, True)
+        File.Delete("wssetup.txt")
+        Dim form = OpenForm()
+        Run(form, "Downloadupdates")
+        ' Answers Yes to the question and to any message box after it.
+        Using answer As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler answer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot form).ToList().ForEach(Sub(box) box.DialogResult = DialogResult.Yes)
+            Run(form, "InstallWFMClient")
+        End Using
+        Assert.True(form.IsDisposed)
+        For wait = 1 To 50
+            If File.Exists("wssetup.txt") Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal("wssetup.msi started with: SQLSERVERNAME=localhost", File.ReadAllText("wssetup.txt").Trim())
     End Sub
 
     <Fact>

@@ -30,6 +30,8 @@ Public Class Ftp2
     Public Event OnPercentDone(sender As Object, args As PercentDoneEventArgs)
     Public Event OnProgressInfo(sender As Object, args As ProgressInfoEventArgs)
 
+    Private Declare Function chmod Lib "libc" (path As String, mode As UInteger) As Integer
+
     ' The stand-in holds no unlock code and accepts none.
     Public Function UnlockComponent(unlockCode As String) As Boolean
         Return False
@@ -85,11 +87,21 @@ Public Class Ftp2
         End Try
     End Function
 
-    ' Downloads the current remote directory, with everything under it, into localRoot.
+    ' Downloads the current remote directory, with everything under it, into localRoot. A file that
+    ' the server lists as executable by its owner gets the listed permissions here too.
     Public Function DownloadTree(localRoot As String) As Boolean
         Try
-            Dim failed = client.DownloadDirectory(localRoot, client.GetWorkingDirectory(), FtpFolderSyncMode.Update, FtpLocalExists.Overwrite, FtpVerify.None, Nothing, AddressOf Progress).Where(Function(r) r.IsFailed).ToList()
-            If failed.Count = 0 Then Return True
+            Dim remoteRoot = client.GetWorkingDirectory()
+            Dim results = client.DownloadDirectory(localRoot, remoteRoot, FtpFolderSyncMode.Update, FtpLocalExists.Overwrite, FtpVerify.None, Nothing, AddressOf Progress)
+            Dim failed = results.Where(Function(r) r.IsFailed).ToList()
+            If failed.Count = 0 Then
+                For Each item In client.GetListing(remoteRoot, FtpListOption.Recursive Or FtpListOption.ForceList)
+                    If item.Type = FtpObjectType.File AndAlso item.OwnerPermissions.HasFlag(FtpPermission.Execute) Then
+                        chmod(results.First(Function(r) r.RemotePath = item.FullName).LocalPath, Convert.ToUInt32(item.Chmod.ToString(), 8))
+                    End If
+                Next
+                Return True
+            End If
             LastErrorText = String.Join(Environment.NewLine, failed.Select(Function(r) r.RemotePath & ": " & If(r.Exception?.Message, "failed")))
             Return False
         Catch ex As Exception
