@@ -57,6 +57,8 @@ Public Class IxteTecTests
             Stubs.Reply("jalberiows/api/iclock/" & read.Key, "[{""Task"":""" & read.Key & """}]")
             Assert.Equal(read.Key, Rows(read.Value.Invoke()))
         Next
+        ' An alternate host is used by every read, this one too.
+        Assert.Null(cloud.GetExecutionLogSize(7, "440000", "MWFMData", "nohost.invalid"))
     End Sub
 
     <Fact>
@@ -79,6 +81,9 @@ Public Class IxteTecTests
         Dim serial = Guid.NewGuid().ToString("N")
         Assert.True(New JalberioCloud().PostiClockCmd(7, "440000", "MWFMData", "PostCommand", serial, "REBOOT", "localhost"))
         Assert.Contains("http://localhost/jalberiows/api/iclock/PostCommand?companyid=7&npsnumber=440000&mxdbname=MWFMData&serialno=" & serial & "&param=REBOOT", Stubs.Posted())
+        ' An option setting's & and = stay inside the param value.
+        Assert.True(New JalberioCloud().PostiClockCmd(7, "440000", "MWFMData", "PostCommand", serial, "Delay=30&ServerPort=8081", "localhost"))
+        Assert.Contains("&serialno=" & serial & "&param=Delay%3D30%26ServerPort%3D8081" & vbLf, Stubs.Posted())
     End Sub
 
     <Fact>
@@ -118,6 +123,10 @@ Public Class IxteTecTests
     Public Sub PunchOutReadsTheCompanysCxmlData()
         Stubs.Reply("jalberiows/api/cxml/9876", "[{""Url"":""https://punchout.example/cart""}]")
         Assert.Equal("https://punchout.example/cart", Rows(New PunchOut().GetcXMLData(9876, "440000", "MWFMData", "buyer@example.org")))
+        ' A plus in the email reaches the service as a plus, not as a space.
+        Dim stamp = Guid.NewGuid().ToString("N")
+        Assert.NotNull(New PunchOut().GetcXMLData(9876, "440000", "MWFMData", "buyer+" & stamp & "@example.org"))
+        Assert.Contains("&useremail=buyer%2B" & stamp & "%40example.org" & vbLf, Stubs.Requested())
     End Sub
 
     <Fact>

@@ -22,6 +22,10 @@ Friend Module Stubs
         Return IO.File.ReadAllText(Path.Combine(Web, "posted.txt"))
     End Function
 
+    Public Function Requested() As String
+        Return IO.File.ReadAllText(Path.Combine(Web, "requested.txt"))
+    End Function
+
     Public Function ConnString(Optional database As String = "") As String
         Return New SqlConnectionStringBuilder With {.DataSource = "localhost", .UserID = "sa", .Password = "stub", .InitialCatalog = database}.ConnectionString
     End Function

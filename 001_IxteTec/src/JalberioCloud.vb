@@ -17,7 +17,7 @@ Public Class JalberioCloud
     'SELECT
     Public Function GetExecutionLogSize(ByVal CompanyID As Integer, ByVal NPSNumber As String, ByVal MxDbName As String, Optional ByVal pHost As String = "") As Object
         ' Declared As Object, but the value comes from GetData and is a DataTable or Nothing.
-        Return cls.GetData(CompanyID, NPSNumber, MxDbName, "GetExecutionLogSize", "")
+        Return cls.GetData(CompanyID, NPSNumber, MxDbName, "GetExecutionLogSize", pHost)
     End Function
     Public Function GetOffLineClocks(ByVal CompanyID As Integer, ByVal NPSNumber As String, ByVal MxDbName As String, Optional ByVal pHost As String = "") As DataTable
         Return cls.GetData(CompanyID, NPSNumber, MxDbName, "GetOffLineClocks", pHost)

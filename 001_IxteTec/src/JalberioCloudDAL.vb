@@ -32,13 +32,13 @@ Public Class JalberioCloudDAL
                 ub.Host = _Host
                 ub.Port = _Port
                 ub.Path = "jalberiows/api/iclock/" + TaskId
-                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
+                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName)
             Else
                 ub.Scheme = _altScheme
                 ub.Host = pHost
                 ub.Port = _altPort
                 ub.Path = "jalberiows/api/iclock/" + TaskId
-                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
+                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName)
             End If
             Using client As New HttpClient()
                 Using Response = client.GetAsync(ub.Uri)
@@ -75,13 +75,13 @@ Public Class JalberioCloudDAL
                 ub.Host = _Host
                 ub.Port = _Port
                 ub.Path = "jalberiows/api/iclock/" + TaskId
-                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
+                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName)
             Else
                 ub.Scheme = _altScheme
                 ub.Host = pHost
                 ub.Port = _altPort
                 ub.Path = "jalberiows/api/iclock/" + TaskId
-                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
+                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName)
             End If
             ' A DataTable serializes as a JSON array of row objects. Indented adds whitespace,
             ' which enlarges both the body and the logged text.
@@ -119,15 +119,15 @@ Public Class JalberioCloudDAL
                 ub.Host = _Host
                 ub.Port = _Port
                 ub.Path = "jalberiows/api/iclock/" + TaskId
-                ' SerialNo and Param are inserted unencoded, so an & or = in them would change the
-                ' parameters sent.
-                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName + "&serialno=" + SerialNo + "&param=" + Param
+                ' SerialNo and Param are escaped, so an & or = in them stays part of the value
+                ' sent.
+                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName) + "&serialno=" + Uri.EscapeDataString(SerialNo) + "&param=" + Uri.EscapeDataString(Param)
             Else
                 ub.Scheme = _altScheme
                 ub.Host = pHost
                 ub.Port = _altPort
                 ub.Path = "jalberiows/api/iclock/" + TaskId
-                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName + "&serialno=" + SerialNo + "&param=" + Param
+                ub.Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName) + "&serialno=" + Uri.EscapeDataString(SerialNo) + "&param=" + Uri.EscapeDataString(Param)
             End If
             Dim Postvalue = New StringContent(postString, Encoding.UTF8, "application/json")
             Using client As New HttpClient()

@@ -27,17 +27,17 @@ Public Class MWFMDataDAL
                 ' occurrence of the prefix, not only the leading one.
                 If Host.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then
                     .Scheme = _Scheme
-                    .Host = Host.Replace("http://", "")
+                    .Host = Replace(Host, "http://", "", Compare:=CompareMethod.Text)
                     .Port = _Port
                 Else
                     .Scheme = _SSLScheme
-                    .Host = Host.Replace("https://", "")
+                    .Host = Replace(Host, "https://", "", Compare:=CompareMethod.Text)
                     .Port = _SSLPort
                 End If
                 .Path = "jalberiows/api/timesheet/" + TaskId
-                ' Values go into the query unencoded, so an & or = in NPSNumber or MxDbName would
-                ' change the parameters sent.
-                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
+                ' NPSNumber goes into the query unencoded, so an & or = in it would change the
+                ' parameters sent; MxDbName is escaped.
+                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName)
             End With
 
             Using client As New HttpClient()
@@ -79,13 +79,13 @@ Public Class MWFMDataDAL
                 ' the scheme's default port is used.
                 If Host.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then
                     .Scheme = _Scheme
-                    .Host = Host.Replace("http://", "")
+                    .Host = Replace(Host, "http://", "", Compare:=CompareMethod.Text)
                 Else
                     .Scheme = _SSLScheme
-                    .Host = Host.Replace("https://", "")
+                    .Host = Replace(Host, "https://", "", Compare:=CompareMethod.Text)
                 End If
                 .Path = "jalberiows/api/timesheet/" + TaskId
-                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
+                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName)
             End With
             ' The whole table is serialized as an indented JSON array of row objects and sent as
             ' the body.
@@ -118,17 +118,17 @@ Public Class MWFMDataDAL
             With ub
                 If Host.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then
                     .Scheme = _Scheme
-                    .Host = Host.Replace("http://", "")
+                    .Host = Replace(Host, "http://", "", Compare:=CompareMethod.Text)
                     .Port = _Port
                 Else
                     .Scheme = _SSLScheme
-                    .Host = Host.Replace("https://", "")
+                    .Host = Replace(Host, "https://", "", Compare:=CompareMethod.Text)
                     .Port = _SSLPort
                 End If
                 .Path = "jalberiows/api/inventory/" + TaskId
-                ' searchcode may hold a barcode, asset or badge value and is inserted unencoded,
-                ' so an & or = in it would change the parameters sent.
-                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName + "&searchcode=" + searchcode + "&stype=" + stype
+                ' searchcode may hold a barcode, asset or badge value and is escaped, so an & or =
+                ' in it stays part of the value sent.
+                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName) + "&searchcode=" + Uri.EscapeDataString(searchcode) + "&stype=" + stype
             End With
 
             Using client As New HttpClient()
@@ -168,15 +168,15 @@ Public Class MWFMDataDAL
             With ub
                 If Host.StartsWith("http://", StringComparison.OrdinalIgnoreCase) Then
                     .Scheme = _Scheme
-                    .Host = Host.Replace("http://", "")
+                    .Host = Replace(Host, "http://", "", Compare:=CompareMethod.Text)
                     .Port = _Port
                 Else
                     .Scheme = _SSLScheme
-                    .Host = Host.Replace("https://", "")
+                    .Host = Replace(Host, "https://", "", Compare:=CompareMethod.Text)
                     .Port = _SSLPort
                 End If
                 .Path = "jalberiows/api/inventory/" + TaskId
-                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + MxDbName
+                .Query = "companyid=" + CompanyID.ToString + "&npsnumber=" + NPSNumber + "&mxdbname=" + Uri.EscapeDataString(MxDbName)
             End With
 
             Dim jString = JsonConvert.SerializeObject(dt, Newtonsoft.Json.Formatting.Indented)

@@ -23,13 +23,13 @@ Public Class PunchOutDAL
                 builder.Host = _Host
                 builder.Port = _Port
                 builder.Path = _Path + "/api/cxml/"
-                builder.Query = "companyid=" + CompanyID.ToString() + "&" + "npsnumber=" + NPSNumber + "&" + "mxdbname=" + MxDbName + "&" + "useremail=" + UserEmail
+                builder.Query = "companyid=" + CompanyID.ToString() + "&" + "npsnumber=" + NPSNumber + "&" + "mxdbname=" + Uri.EscapeDataString(MxDbName) + "&" + "useremail=" + Uri.EscapeDataString(UserEmail)
             Else
                 builder.Scheme = _altScheme
                 builder.Host = phost
                 builder.Port = _altPort
                 builder.Path = _Path + "/api/cxml/"
-                builder.Query = "companyid=" + CompanyID.ToString() + "&" + "npsnumber=" + NPSNumber + "&" + "mxdbname=" + MxDbName + "&" + "useremail=" + UserEmail
+                builder.Query = "companyid=" + CompanyID.ToString() + "&" + "npsnumber=" + NPSNumber + "&" + "mxdbname=" + Uri.EscapeDataString(MxDbName) + "&" + "useremail=" + Uri.EscapeDataString(UserEmail)
             End If
 
             Using client = New HttpClient()

@@ -2,7 +2,8 @@
 ' sqlscript) and the map service (REST/v1/Locations), which can't be reached from here. It serves
 ' plain HTTP on port 80 and HTTPS on port 443 of the loopback addresses, IPv4 and IPv6.
 ' A GET answers with the reply file at the request's path in the data folder; where the path ends
-' in '/', the first query value names the file in that folder. No such file gives 404.
+' in '/', the first query value names the file in that folder. No such file gives 404. Each GET's
+' URL is appended to requested.txt in the data folder.
 ' A POST answers 200 and appends its URL and body to posted.txt in the data folder.
 ' Arguments: data folder, certificate PEM file, key PEM file.
 Imports System.IO
@@ -38,6 +39,9 @@ Module Program
             End SyncLock
             Return
         End If
+        SyncLock postLock
+            File.AppendAllText(Path.Combine(dataDir, "requested.txt"), request.GetDisplayUrl() & vbLf)
+        End SyncLock
         Dim name = request.Path.Value.TrimStart("/"c)
         If name.EndsWith("/") AndAlso request.Query.Count > 0 Then name &= request.Query.First().Value.ToString()
         Dim reply = Path.GetFullPath(Path.Combine(dataDir, name))
