@@ -9,11 +9,7 @@ Imports Xunit
 ''' Install button chains, short of the message boxes, which would wait for ever here.
 ''' </summary>
 Public Class ServerInstallerTests
-    ' The start leaves UpdateInfo.txt open, and Mono refuses a second download over a file open in
-    ' the same process until the reader is collected.
     Private Shared Function NewForm() As frmServerInstaller
-        GC.Collect()
-        GC.WaitForPendingFinalizers()
         Dim form As New frmServerInstaller
         form.Show()
         Return form
@@ -121,6 +117,14 @@ Public Class ServerInstallerTests
         End Using
         Assert.Equal({"2026.12001", 0}, Stubs.Query("SELECT dbVersion, RelinkSQLID FROM tbl_TableInfo", "MWFMSys").Rows(0).ItemArray)
         Assert.Equal("2026", Value("SELECT sVersion FROM tbl_DataDictionary", "MWFMData"))
+        ' A server that can't be reached is reported, in the script log and in a box answered here.
+        File.Delete("scriptlog.txt")
+        Using form = OpenForm(), answer As New Timer With {.Interval = 100, .Enabled = True}
+            AddHandler answer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot form).ToList().ForEach(Sub(box) box.DialogResult = DialogResult.OK)
+            form.cbSQLServer.Text = "nohost.invalid"
+            form.UpgradeExistingJalberioDatabase("2026.12001")
+        End Using
+        Assert.Contains("Unable to upgrade the Jalberio databases: ", File.ReadAllText("scriptlog.txt"))
     End Sub
 
     <Fact>

@@ -324,7 +324,7 @@ Public Class frmServerInstaller
     End Sub
     Private Sub ftp_OnProgressInfo(sender As Object, args As ProgressInfoEventArgs) Handles ftpObj.OnProgressInfo
         Dim BytesReceived As Double = ftpObj.AsyncBytesReceived
-        RunningBytesTotal += BytesReceived
+        RunningBytesTotal = BytesReceived
         lblBytes.Text = "Bytes/Received: " & Convert.ToString(FormatNumber(RunningBytesTotal, 0))
     End Sub
     Private Sub SQLScripts()
@@ -369,6 +369,8 @@ Public Class frmServerInstaller
                 End Using
             End Using
         Catch ex As Exception
+            cls.ScriptLog("Unable to upgrade the Jalberio databases: " & ex.Message)
+            MessageBox.Show("Unable to upgrade the Jalberio databases: " + ex.Message, Me.Text)
         End Try
     End Sub
     Private Sub setNewActivationCode()
@@ -538,6 +540,7 @@ Public Class frmServerInstaller
                 If File.Exists(sqlFileName) Then
                     Dim sr As New StreamReader(sqlFileName)
                     ScriptContents = sr.ReadToEnd()
+                    sr.Close()
                     If ScriptContents <> "" Then
                         Dim statements() As String =
                                       System.Text.RegularExpressions.Regex.Split(ScriptContents,
@@ -626,13 +629,14 @@ Public Class frmServerInstaller
                     psi.WindowStyle = System.Diagnostics.ProcessWindowStyle.Normal
                     System.Diagnostics.Process.Start(psi)
                     Me.Close()
-                Else
-                    MessageBox.Show("Unable to find the workstation installer: " & validFoundInstaller)
+                    Exit Sub
                 End If
             Catch ex As Exception
                 MessageBox.Show(validFoundInstaller & ": " + ex.Message, Me.Text)
+                Exit Sub
             End Try
         Next
+        MessageBox.Show("Unable to find the workstation installer: " & validFoundInstaller)
     End Sub
 
     Private Function FetchLatestVersion() As Boolean
@@ -663,6 +667,7 @@ Public Class frmServerInstaller
             Else
                 Dim myReader As StreamReader = File.OpenText(localUpgradeFileLoc)
                 curVersion = myReader.ReadLine
+                myReader.Close()
                 Me.Text = "Jalberio Server - " & curVersion
                 curVersion = curVersion.Replace("Version: ", "")
                 ProgressBar1.Value = 0

@@ -15,6 +15,7 @@ Public Class Ftp2
     Private client As FtpClient
     Private lastFileIndex As Integer
     Private lastBytes As Long
+    Private doneBytes As Long
 
     Public Property EnableEvents As Boolean
     Public Property HeartbeatMs As Integer = 250
@@ -24,7 +25,7 @@ Public Class Ftp2
     Public Property Passive As Boolean
     Public Property ConnectFailReason As Integer
     Public Property LastErrorText As String = ""
-    ' Bytes received since the previous OnProgressInfo event.
+    ' Bytes received so far in the current GetFile or DownloadTree, over all its files.
     Public Property AsyncBytesReceived As Long
 
     Public Event OnPercentDone(sender As Object, args As PercentDoneEventArgs)
@@ -77,6 +78,7 @@ Public Class Ftp2
     End Function
 
     Public Function GetFile(remoteFilename As String, localFilename As String) As Boolean
+        StartTransfer()
         Try
             Dim status = client.DownloadFile(localFilename, remoteFilename, FtpLocalExists.Overwrite, FtpVerify.None, AddressOf Progress)
             LastErrorText = "GetFile " & remoteFilename & ": " & status.ToString()
@@ -90,6 +92,7 @@ Public Class Ftp2
     ' Downloads the current remote directory, with everything under it, into localRoot. A file that
     ' the server lists as executable by its owner gets the listed permissions here too.
     Public Function DownloadTree(localRoot As String) As Boolean
+        StartTransfer()
         Try
             Dim remoteRoot = client.GetWorkingDirectory()
             Dim results = client.DownloadDirectory(localRoot, remoteRoot, FtpFolderSyncMode.Update, FtpLocalExists.Overwrite, FtpVerify.None, Nothing, AddressOf Progress)
@@ -122,12 +125,19 @@ Public Class Ftp2
         Return True
     End Function
 
+    Private Sub StartTransfer()
+        AsyncBytesReceived = 0
+        doneBytes = 0
+        lastBytes = 0
+        lastFileIndex = 0
+    End Sub
+
     Private Sub Progress(p As FtpProgress)
         If Not EnableEvents Then Return
-        If p.FileIndex <> lastFileIndex Then lastBytes = 0
+        If p.FileIndex <> lastFileIndex Then doneBytes += lastBytes
         lastFileIndex = p.FileIndex
-        AsyncBytesReceived = p.TransferredBytes - lastBytes
         lastBytes = p.TransferredBytes
+        AsyncBytesReceived = doneBytes + lastBytes
         Dim percent = (p.FileIndex * 100 + Math.Max(p.Progress, 0)) / Math.Max(p.FileCount, 1)
         RaiseEvent OnPercentDone(Me, New PercentDoneEventArgs With {.PercentDone = CInt(Math.Min(Math.Max(percent, 0), 100))})
         RaiseEvent OnProgressInfo(Me, New ProgressInfoEventArgs)
