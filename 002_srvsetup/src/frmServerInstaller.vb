@@ -323,9 +323,8 @@ Public Class frmServerInstaller
         Application.DoEvents()
     End Sub
     Private Sub ftp_OnProgressInfo(sender As Object, args As ProgressInfoEventArgs) Handles ftpObj.OnProgressInfo
-        Dim BytesReceived As Double = ftpObj.AsyncBytesReceived
-        RunningBytesTotal = BytesReceived
-        lblBytes.Text = "Bytes/Received: " & Convert.ToString(FormatNumber(RunningBytesTotal, 0))
+        RunningBytesTotal = ftpObj.AsyncBytesReceived
+        lblBytes.Text = "Bytes/Received: " & FormatNumber(RunningBytesTotal, 0)
     End Sub
     Private Sub SQLScripts()
         lblProgress.Text = lblProgress.Text + " for " + curVersion
@@ -465,7 +464,6 @@ Public Class frmServerInstaller
     Sub UpdateINIFile(serverName As String)
         Dim drives As String()
         Dim iniFileLoc As String
-        Dim driveName As String
         Dim fileExist As Boolean = False
 
         Try
@@ -473,7 +471,6 @@ Public Class frmServerInstaller
             'assign drives array
             drives = System.IO.Directory.GetLogicalDrives()
             For Each d As String In drives
-                driveName = d
                 iniFileLoc = d + "Jalberio Share\Setup\connection.ini"
                 If System.IO.File.Exists(iniFileLoc) Then
                     Using sw As New StreamWriter(iniFileLoc)
@@ -486,7 +483,6 @@ Public Class frmServerInstaller
             'After completing the ini file replacement, write a new file on the drive, if found.
             If fileExist = False Then
                 For Each d As String In drives
-                    driveName = d
                     iniFileLoc = d + "Jalberio Share\Setup\wssetup.msi"
                     If System.IO.File.Exists(iniFileLoc) Then
                         System.IO.File.WriteAllText(d + "Jalberio Share\Setup\connection.ini", serverName)
@@ -517,7 +513,6 @@ Public Class frmServerInstaller
         End Try
     End Function
     Private Function ExecuteSQLScripts(dbName As String, ActionType As String) As Boolean
-        Dim logicalDriveUsed As String
         Dim sqlFileName As String = ""
         Dim ScriptContents As String = ""
         Dim totalScripts As Integer
@@ -525,15 +520,14 @@ Public Class frmServerInstaller
         Try
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
             For Each sqlDrive As String In System.IO.Directory.GetLogicalDrives()
-                logicalDriveUsed = sqlDrive
                 Select Case ActionType
                     Case "New"
-                        sqlFileName = logicalDriveUsed & "Jalberio Share\Autoupdates\SQLScript\" & dbName & "_CreateDatabase.sql"
+                        sqlFileName = sqlDrive & "Jalberio Share\Autoupdates\SQLScript\" & dbName & "_CreateDatabase.sql"
                     Case "Upgrade"
                         If dbName.Contains("MWFMData") Then
-                            sqlFileName = logicalDriveUsed & "Jalberio Share\Autoupdates\SQLScript\MWFMData.sql"
+                            sqlFileName = sqlDrive & "Jalberio Share\Autoupdates\SQLScript\MWFMData.sql"
                         Else
-                            sqlFileName = logicalDriveUsed & "Jalberio Share\Autoupdates\SQLScript\MWFMSys.sql"
+                            sqlFileName = sqlDrive & "Jalberio Share\Autoupdates\SQLScript\MWFMSys.sql"
                         End If
                 End Select
 
@@ -546,11 +540,10 @@ Public Class frmServerInstaller
                                       System.Text.RegularExpressions.Regex.Split(ScriptContents,
                                       "^\s*GO\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or
                                       System.Text.RegularExpressions.RegexOptions.Multiline)
-                        Dim eprimary As String = ""
-                        For Each eprimary In statements
+                        For Each statement As String In statements
                             totalScripts += 1
-                            If (eprimary.Trim() <> "") Then
-                                processscript(eprimary, dbName, ActionType)
+                            If (statement.Trim() <> "") Then
+                                processscript(statement, dbName, ActionType)
                             End If
                         Next
                         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
@@ -608,7 +601,7 @@ Public Class frmServerInstaller
         End Try
     End Sub
     Private Sub InstallWFMClient()
-        Dim wsInstallPath As String = String.Format("SQLSERVERNAME=""{0}""", cbSQLServer.Text)
+        Dim wsInstallArguments As String = String.Format("SQLSERVERNAME=""{0}""", cbSQLServer.Text)
         Dim validFoundInstaller As String
 
         Dim result As DialogResult = MessageBox.Show("Install Workflow Modules Client Application Now?", "Jalberio, Inc.", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
@@ -621,10 +614,9 @@ Public Class frmServerInstaller
             validFoundInstaller = wsDrive & "Jalberio Share\Setup\wssetup.msi"
             Try
                 If IO.File.Exists(validFoundInstaller) Then
-                    Dim installerFile As String = validFoundInstaller
                     Dim psi As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo()
-                    psi.FileName = installerFile
-                    psi.Arguments = wsInstallPath
+                    psi.FileName = validFoundInstaller
+                    psi.Arguments = wsInstallArguments
                     psi.UseShellExecute = True
                     psi.WindowStyle = System.Diagnostics.ProcessWindowStyle.Normal
                     System.Diagnostics.Process.Start(psi)
@@ -654,8 +646,8 @@ Public Class frmServerInstaller
             ftpObj.Passive = True
 
             If (ftpObj.Connect() <> True) Then
-                Dim blah = ftpObj.ConnectFailReason
-                MessageBox.Show("Unable to connect: " & blah, Me.Text)
+                Dim failReason = ftpObj.ConnectFailReason
+                MessageBox.Show("Unable to connect: " & failReason, Me.Text)
                 Return False
             End If
 
