@@ -10,37 +10,37 @@ Module mod_Main
         Dim InstallType As String = Nothing
         Dim mipdb As String = Nothing
 
-        Dim ex As New cls_silentInstall
+        Dim installer As New cls_silentInstall
 
         ' A key can match anywhere in an argument, and a later match overwrites an earlier value.
-        For Each argc As String In argcmd
+        For Each arg As String In argcmd
 
-            If argc.Contains("InstallType=") Then
+            If arg.Contains("InstallType=") Then
 
-                InstallType = argc.Replace("InstallType=", "")
-
-            End If
-
-            If argc.Contains("SQLServerName=") Then
-
-                server = argc.Replace("SQLServerName=", "")
+                InstallType = arg.Replace("InstallType=", "")
 
             End If
 
-            If argc.Contains("UserID=") Then
+            If arg.Contains("SQLServerName=") Then
 
-                userid = argc.Replace("UserID=", "")
-
-            End If
-            If argc.Contains("Password=") Then
-
-                password = argc.Replace("Password=", "")
+                server = arg.Replace("SQLServerName=", "")
 
             End If
 
-            If argc.Contains("MIPDB=") Then
+            If arg.Contains("UserID=") Then
 
-                mipdb = argc.Replace("MIPDB=", "")
+                userid = arg.Replace("UserID=", "")
+
+            End If
+            If arg.Contains("Password=") Then
+
+                password = arg.Replace("Password=", "")
+
+            End If
+
+            If arg.Contains("MIPDB=") Then
+
+                mipdb = arg.Replace("MIPDB=", "")
 
             End If
         Next
@@ -50,17 +50,17 @@ Module mod_Main
         ' message.
         If Not server = Nothing Then
 
-            ex.InstallType = InstallType
-            ex.sqlserver = server
-            ex.userid = userid
-            ex.password = password
-            ex.MIPDB = mipdb
+            installer.InstallType = InstallType
+            installer.sqlserver = server
+            installer.userid = userid
+            installer.password = password
+            installer.MIPDB = mipdb
 
-            ex.SilentInstall()
+            installer.SilentInstall()
 
 
         Else
-            ex.SilentInstallLog("ArgumentList InstallType=Upgrade SQLServerName=(local) UserID=XXXX Password=XXXX")
+            installer.SilentInstallLog("ArgumentList InstallType=Upgrade SQLServerName=(local) UserID=XXXX Password=XXXX")
 
         End If
 
